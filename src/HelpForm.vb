@@ -303,7 +303,7 @@ Friend NotInheritable Class HelpForm
         _summaryLabel.Text = summary
         ' VB string literals have no escapes, so "\n" is the two characters backslash and n,
         ' turned into real line breaks here.
-        _articleText.Text = body.Replace("\n", Environment.NewLine, StringComparison.Ordinal)
+        _articleText.Text = body.Replace("\n", Environment.NewLine)
 
         ' Clears any selection and puts the caret at the start, so a new article opens at its top.
         _articleText.Select(0, 0)

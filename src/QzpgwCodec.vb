@@ -38,7 +38,7 @@ Friend NotInheritable Class QzpgwCodec
     Private Const MaxClassXp As UInteger = 306200UI
 
 
-    Private Shared ReadOnly Key As Byte() = Convert.FromHexString("BF238E52208261B11FB50901E78E45AC4660153565F09295305484E1F05166EC")
+    Private Shared ReadOnly Key As Byte() = SoapHexBinary.Parse("BF238E52208261B11FB50901E78E45AC4660153565F09295305484E1F05166EC").Value
     Friend Shared ReadOnly ClassNames As String() = {"Rifleman", "Grenadier", "Scout", "Automatic Rifleman"}
 
     ''' Progress thresholds.

@@ -4,12 +4,8 @@ Public Class StartTests
         Ui.Run(Sub()
                    EditorPreferences.SetLastSavePath(Sandbox.CopySample())
                    Dim checkedMain = False
-                   Dim start As New Timer With {.Interval = 50}
-                   AddHandler start.Tick,
-                       Sub()
-                           Dim main = Application.OpenForms.OfType(Of EditorForm)().FirstOrDefault()
-                           If main Is Nothing OrElse Not main.Visible Then Return
-                           start.Dispose()
+                   WhenDialogOpens(
+                       Sub(main)
                            For Each name In {"Open", "Save", "Undo", "Redo", "Refresh", "Max Out", "Wipe Save", "Help"}
                                Assert.Equal(New Size(16, 16), Item(main, name).Image.Size)
                            Next
@@ -29,8 +25,7 @@ Public Class StartTests
                            Assert.Equal(New Size(64, 64), aboutLogo)
                            checkedMain = True
                            main.Close()
-                       End Sub
-                   start.Start()
+                       End Sub)
                    Program.Main()
                    Assert.True(checkedMain)
                End Sub)

@@ -38,6 +38,8 @@ End Module
 ''' <summary>Creates and drives every form on one thread, as Mono's Windows Forms expects.</summary>
 Friend Module Ui
     Private ReadOnly Work As New BlockingCollection(Of Action)
+    Private ReadOnly Armed As New List(Of System.Windows.Forms.Timer)
+    Private _dialogFailure As ExceptionDispatchInfo
 
     Private ReadOnly Worker As Thread = StartWorker()
 
@@ -57,11 +59,25 @@ Friend Module Ui
         Dim failure As ExceptionDispatchInfo = Nothing
         Using finished As New ManualResetEventSlim()
             Work.Add(Sub()
+                         ' A window that no test answers is closed, and the test fails, instead of hanging.
+                         Dim watchdog As New System.Windows.Forms.Timer With {.Interval = 3000}
+                         Armed.Add(watchdog)
+                         AddHandler watchdog.Tick, Sub()
+                                                       For Each unanswered In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Modal).ToList()
+                                                           _dialogFailure = If(_dialogFailure, ExceptionDispatchInfo.Capture(New Exception("Unanswered window: " & unanswered.Text)))
+                                                           unanswered.Close()
+                                                       Next
+                                                   End Sub
+                         watchdog.Start()
                          Try
                              body()
                          Catch ex As Exception
                              failure = ExceptionDispatchInfo.Capture(ex)
                          Finally
+                             If failure Is Nothing Then failure = _dialogFailure
+                             _dialogFailure = Nothing
+                             Armed.ForEach(Sub(timer) timer.Dispose())
+                             Armed.Clear()
                              For Each form In Application.OpenForms.Cast(Of Form)().ToList()
                                  form.Dispose()
                              Next
@@ -75,26 +91,33 @@ Friend Module Ui
 
     ''' <summary>
     ''' Starts a timer before the click that opens a modal window; when the newest open form is
-    ''' not the main window, the timer hands it to onDialog.
+    ''' not the window that was newest when it started, the timer hands it to onDialog.
     ''' </summary>
     Friend Sub WhenDialogOpens(onDialog As Action(Of Form))
         Dim opener = Application.OpenForms.Cast(Of Form)().LastOrDefault()
         Dim timer As New System.Windows.Forms.Timer With {.Interval = 50}
+        Armed.Add(timer)
         AddHandler timer.Tick, Sub()
                                    Dim dialog = Application.OpenForms.Cast(Of Form)().LastOrDefault()
                                    If dialog Is Nothing OrElse dialog Is opener OrElse Not dialog.Visible Then Return
-                                   timer.Dispose()
-                                   onDialog(dialog)
+                                   timer.Stop()
+                                   Try
+                                       onDialog(dialog)
+                                   Catch ex As Exception
+                                       ' A failed check closes the window so the test can end.
+                                       _dialogFailure = If(_dialogFailure, ExceptionDispatchInfo.Capture(ex))
+                                       dialog.Close()
+                                   End Try
                                End Sub
         timer.Start()
     End Sub
 
-    ''' <summary>Clicks the button with this text in the next modal window and returns its message.</summary>
+    ''' <summary>Clicks the button with this text in the next modal window; the result gives its message, or its title.</summary>
     Friend Function Answer(buttonText As String) As Func(Of String)
         Dim message As String = Nothing
         WhenDialogOpens(Sub(dialog)
                             ' Mono's MessageBox draws its text itself and keeps it in this field.
-                            message = CStr(dialog.GetType().GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic)?.GetValue(dialog))
+                            message = If(CStr(dialog.GetType().GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic)?.GetValue(dialog)), dialog.Text)
                             Descendants(dialog).OfType(Of Button)().First(Function(b) b.Text = buttonText).PerformClick()
                         End Sub)
         Return Function() message

@@ -41,8 +41,8 @@ Public Class EditorFormTests
     End Function
 
     Private Shared Function Enabled(form As Form, text As String) As Boolean
-        Dim states = Items(form, text).Select(Function(i) i.Enabled).Distinct().ToList()
-        Return states.Single()
+        ' The menu item and the toolbar button with this text must agree.
+        Return Items(form, text).Select(Function(i) i.Enabled).Distinct().Single()
     End Function
 
     Private Shared Function XpOnDisk(savePath As String) As UInteger()

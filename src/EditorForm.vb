@@ -926,7 +926,7 @@ Friend NotInheritable Class EditorForm
     Private Sub SetStatus(message As String, detail As String)
         _statusLabel.Text = message
         If _messageList.Items.Count = 0 OrElse
-            Not String.Equals(Convert.ToString(_messageList.Items(_messageList.Items.Count - 1)), detail, StringComparison.Ordinal) Then
+            Not String.Equals(Convert.ToString(_messageList.Items(_messageList.Items.Count - 1)).Substring(10), detail, StringComparison.Ordinal) Then
             _messageList.Items.Add($"{DateTime.Now.ToString("HH:mm:ss", CultureInfo.InvariantCulture)}  {detail}")
         End If
         ' Keeps the log to 100 entries by dropping the oldest.

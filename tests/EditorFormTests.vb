@@ -223,11 +223,18 @@ Public Class EditorFormTests
     End Sub
 
     <Fact>
-    Public Sub FileLogHidesAndShowsItsPane()
+    Public Sub FileLogHidesAndShowsItsPaneAndSkipsARepeatedDetail()
         Ui.Run(Sub()
                    Dim form = OpenEditor(Sandbox.CopySample())
                    Dim shell = DirectCast(form.Controls(0), TableLayoutPanel)
                    Dim pane = Descendants(form).OfType(Of GroupBox)().Single(Function(g) g.Text = "File Log")
+                   Dim log = pane.Controls.OfType(Of ListBox)().Single().Items
+                   TypeInto(form, 1, 1, "20000")
+                   Dim before = log.Count
+                   Item(form, "Undo").PerformClick()
+                   Item(form, "Redo").PerformClick()
+                   Assert.Equal(before + 1, log.Count)
+                   Assert.EndsWith("  XP edits were restored.", CStr(log(log.Count - 1)))
                    Item(form, "File Log").PerformClick()
                    Assert.Equal(0.0F, shell.RowStyles(3).Height)
                    Assert.False(pane.Visible)

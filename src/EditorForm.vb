@@ -387,7 +387,8 @@ Friend NotInheritable Class EditorForm
             .Name = "XP",
             .HeaderText = "XP",
             .ValueType = GetType(UInteger),
-            .FillWeight = 110.0!
+            .FillWeight = 110.0!,
+            .SortMode = DataGridViewColumnSortMode.NotSortable
         }
         xpColumn.DefaultCellStyle.Format = "N0"
         ' The en-US provider makes N0 show commas, for example 306,200. Validation and end-edit
@@ -399,7 +400,8 @@ Friend NotInheritable Class EditorForm
             .Name = "Level",
             .HeaderText = "Level",
             .ValueType = GetType(Integer),
-            .FillWeight = 70.0!
+            .FillWeight = 70.0!,
+            .SortMode = DataGridViewColumnSortMode.NotSortable
         })
 
         AddHandler _grid.CellPainting, AddressOf PaintClassIcon

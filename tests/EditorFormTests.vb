@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Reflection
 
 Public Class EditorFormTests
     Private Shared Sub Pump()
@@ -81,6 +82,12 @@ Public Class EditorFormTests
     Public Sub EditXpSetsTheLevelAndRefusesXpOverTheMaximum()
         Ui.Run(Sub()
                    Dim form = OpenEditor(Sandbox.CopySample())
+                   ' Rows must stay in file order, since row indexes pick the class that an edit changes.
+                   Dim clickHeader = GetType(DataGridView).GetMethod("OnColumnHeaderMouseClick", BindingFlags.Instance Or BindingFlags.NonPublic)
+                   For Each column In {1, 1, 2, 2}
+                       clickHeader.Invoke(Grid(form), {New DataGridViewCellMouseEventArgs(column, -1, 5, 5, New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0))})
+                   Next
+                   Assert.Equal(SampleRows, Rows(form))
                    Assert.True(TypeInto(form, 1, 1, "20000"))
                    Assert.Equal("20000/5", Rows(form)(1))
                    Assert.Equal(Color.FromArgb(255, 255, 192), Grid(form).Rows(1).Cells(1).Style.BackColor)

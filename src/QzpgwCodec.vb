@@ -48,13 +48,13 @@ Friend NotInheritable Class QzpgwCodec
     Friend Shared Function Decode([file] As Byte()) As SaveProfile
         ' The header must be exactly 4116 bytes, with the word at offset 4 equal to 2 and the
         ' word at offset 8 equal to 468, which is the same count the CRC covers.
-        If [file].Length <> ExpectedFileLength OrElse ReadUInt32([file], 4) <> 2UI OrElse ReadUInt32([file], 8) <> 468UI Then
+        If [file].Length <> ExpectedFileLength OrElse ReadUInt32([file], 4) <> 2UI OrElse ReadUInt32([file], 8) <> CrcLength Then
             Throw New InvalidDataException("QZPGW does not have the expected size and version.")
         End If
 
         ' The stored CRC at offset 0 covers bytes 8 through 475. That range holds the length
         ' word and the first 464 bytes of the cipher block, which runs from 12 to 523.
-        If Crc32([file], 8, CrcLength) <> ReadUInt32([file], 0) Then
+        If Crc32([file], CrcOffset, CrcLength) <> ReadUInt32([file], 0) Then
             Throw New InvalidDataException("QZPGW failed its CRC check.")
         End If
 
@@ -103,7 +103,7 @@ Friend NotInheritable Class QzpgwCodec
         Buffer.BlockCopy(TransformAes(plaintext, True), 0, output, CipherOffset, CipherLength)
         ' The CRC is written last because its range includes cipher bytes that were just
         ' replaced.
-        WriteUInt32(output, 0, Crc32(output, 8, CrcLength))
+        WriteUInt32(output, 0, Crc32(output, CrcOffset, CrcLength))
 
         ' Decoding again repeats the header, CRC and round-trip checks on the new file.
         If Decode(output).Classes(classIndex).Xp <> xp Then

@@ -292,19 +292,19 @@ Friend NotInheritable Class EditorForm
 
     Private Function BuildPlayerProgressPage() As TabPage
         Dim page As New TabPage("Player Progress") With {.BackColor = SystemColors.Control}
-        Dim grid As New TableLayoutPanel With {
+        Dim progressLayout As New TableLayoutPanel With {
             .Dock = DockStyle.Fill,
             .ColumnCount = 1,
             .RowCount = 2,
             .Padding = New Padding(10),
             .BackColor = SystemColors.Control
         }
-        grid.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100.0!))
-        grid.RowStyles.Add(New RowStyle(SizeType.Percent, 55.0!))
-        grid.RowStyles.Add(New RowStyle(SizeType.Percent, 45.0!))
-        grid.Controls.Add(BuildProgressPlaceholder("Skills", "Skill ranks and available points are not available in this version."), 0, 0)
-        grid.Controls.Add(BuildProgressPlaceholder("Awards", "Award history and award points are not available in this version."), 0, 1)
-        page.Controls.Add(grid)
+        progressLayout.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100.0!))
+        progressLayout.RowStyles.Add(New RowStyle(SizeType.Percent, 55.0!))
+        progressLayout.RowStyles.Add(New RowStyle(SizeType.Percent, 45.0!))
+        progressLayout.Controls.Add(BuildProgressPlaceholder("Skills", "Skill ranks and available points are not available in this version."), 0, 0)
+        progressLayout.Controls.Add(BuildProgressPlaceholder("Awards", "Award history and award points are not available in this version."), 0, 1)
+        page.Controls.Add(progressLayout)
         Return page
     End Function
 
@@ -730,9 +730,8 @@ Friend NotInheritable Class EditorForm
             _targetXp(rowIndex).HasValue AndAlso
             _targetXp(rowIndex).Value <> _loadedProfile.Classes(rowIndex).Xp
         ' Level is derived from XP, so its dirty state follows XP.
-        Dim levelDirty = isDirty
         SetDirtyCellStyle(_grid.Rows(rowIndex).Cells(1), isDirty)
-        SetDirtyCellStyle(_grid.Rows(rowIndex).Cells(2), levelDirty)
+        SetDirtyCellStyle(_grid.Rows(rowIndex).Cells(2), isDirty)
     End Sub
 
     Private Shared Sub SetDirtyCellStyle(cell As DataGridViewCell, isDirty As Boolean)

@@ -17,9 +17,9 @@ Friend NotInheritable Class AboutForm
         Dim logoImage As Image
         ' The name must match the embedded resource exactly. A missing resource throws here
         ' instead of showing an empty picture.
-        Using [stream] As IO.Stream = Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream("OFRR.XP.Editor.VB.app.png")
-            If [stream] Is Nothing Then Throw New InvalidOperationException("Missing About icon resource.")
-            Using sourceImage As Image = Image.FromStream([stream])
+        Using stream As IO.Stream = Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream("OFRR.XP.Editor.VB.app.png")
+            If stream Is Nothing Then Throw New InvalidOperationException("Missing About icon resource.")
+            Using sourceImage As Image = Image.FromStream(stream)
                 ' Copying into a new Bitmap lets the image outlive the stream. An image loaded
                 ' with Image.FromStream needs its stream to stay open.
                 logoImage = New Bitmap(sourceImage)
